@@ -123,14 +123,12 @@ Public Class DebitosCliente
 
             cmd = New SqlCommand(sql, cnn)
 
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
             estado = dr
 
         Catch
 
-        Finally
-            dr.Close()
             cnn.Close()
 
         End Try
