@@ -159,8 +159,8 @@ Module Servidor
         Dim nombreProc = r.ReadUInt16()
         r.ReadBytes(If(nombreProc = &HFFFF, 2, nombreProc * 2) + 2)
 
-        For i = 0 To Integer.MaxValue
-            If r.BaseStream.Position = msg.Length Then Exit For
+        Dim i = 0
+        While r.BaseStream.Position < msg.Length
             Dim nombre = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2))
             r.ReadByte()
             Dim valor = LeerValor(r)
@@ -169,7 +169,8 @@ Module Servidor
             ElseIf i > 1 Then
                 parametros.Add(New NpgsqlParameter(nombre, NpgsqlDbType.Unknown) With {.Value = valor})
             End If
-        Next
+            i += 1
+        End While
 
         Return Ejecutar(pg, sql, parametros.ToArray())
 
