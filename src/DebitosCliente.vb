@@ -35,12 +35,16 @@ Public Class DebitosCliente
     ''' </summary>
     Private Shared Function GetMacAddress() As String
         Const sSelect As String = "SELECT * FROM Win32_NetworkAdapterConfiguration where IPEnabled = true"
-        For Each mo As ManagementObject In New ManagementObjectSearcher(sSelect).Get()
-            Dim sMac As String = CStr(mo("MacAddress"))
-            If sMac IsNot Nothing Then
-                Return sMac
-            End If
-        Next
+        Using searcher As New ManagementObjectSearcher(sSelect), moc As ManagementObjectCollection = searcher.Get()
+            For Each mo As ManagementObject In moc
+                Using mo
+                    Dim sMac As String = CStr(mo("MacAddress"))
+                    If sMac IsNot Nothing Then
+                        Return sMac
+                    End If
+                End Using
+            Next
+        End Using
 
         Return ""
     End Function
@@ -63,11 +67,13 @@ Public Class DebitosCliente
 
         ds = New DataSet
 
-        da.Fill(ds)
-
         ' Fill leaves open a connection that was already open when it was called, so it is
-        ' closed here.
-        cnn.Close()
+        ' closed here, also when Fill throws.
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
 
         Return ds
 
@@ -93,9 +99,11 @@ Public Class DebitosCliente
 
         ds = New DataSet
 
-        da.Fill(ds)
-
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
 
         Return ds
 
@@ -158,9 +166,11 @@ Public Class DebitosCliente
 
         ds = New DataSet
 
-        da.Fill(ds)
-
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
 
         Return ds
 
@@ -209,7 +219,7 @@ Public Class DebitosCliente
             Return False
 
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             cnn.Close()
 
         End Try
@@ -408,9 +418,11 @@ Public Class DebitosCliente
 
         ds = New DataSet
 
-        da.Fill(ds)
-
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
 
         Return ds
 
