@@ -234,9 +234,7 @@ Public Class DebitosCliente
     Private Function InsertardetalleMIVA(ByVal detalleMIVA As DataTable, ByVal myTrans As SqlTransaction, ByVal cnn As SqlConnection, ByVal cmd As SqlCommand, Optional ByVal Codigo_ConCompras As String = "", Optional ByVal Codigo_ConVentas As String = "", Optional ByVal Codigo_Ventas As String = "") As Boolean
 
         Dim cont As Integer
-        Dim cod As Long
         Dim importe As String
-        Dim detalle As String
         Dim impuesto As String
         Try
             For cont = 0 To detalleMIVA.Rows.Count - 1
