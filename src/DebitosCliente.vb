@@ -299,8 +299,6 @@ Public Class DebitosCliente
             MsgBox(ex.Message)
             Return False
 
-        Finally
-
         End Try
         Return True
     End Function
